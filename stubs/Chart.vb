@@ -244,13 +244,14 @@ Namespace System.Windows.Forms.DataVisualization.Charting
                     Dim value = range.Low + (range.High - range.Low) * i / 5
                     Dim text = value.ToString("0.##")
                     Dim size = g.MeasureString(text, font)
-                    Dim at = Map(If(horizontal, value, xRange.Low), If(horizontal, yRange.Low, value))
                     If horizontal Then
-                        g.DrawLine(grid, at.X, plot.Top, at.X, plot.Bottom)
-                        g.DrawString(text, font, numbers, at.X - size.Width / 2, plot.Bottom + 2)
+                        Dim x = Map(value, yRange.Low).X
+                        g.DrawLine(grid, x, plot.Top, x, plot.Bottom)
+                        g.DrawString(text, font, numbers, x - size.Width / 2, plot.Bottom + 2)
                     Else
-                        g.DrawLine(grid, plot.Left, at.Y, plot.Right, at.Y)
-                        g.DrawString(text, font, numbers, plot.Left - size.Width - 2, at.Y - size.Height / 2)
+                        Dim y = Map(xRange.Low, value).Y
+                        g.DrawLine(grid, plot.Left, y, plot.Right, y)
+                        g.DrawString(text, font, numbers, plot.Left - size.Width - 2, y - size.Height / 2)
                     End If
                 Next
                 Dim titleSize = g.MeasureString(axis.Title, axis.TitleFont)

@@ -215,7 +215,10 @@ Public Class Form1
         objects.Add(ship)
         lstObjects.Items.Add($"{name} ({material})")
 
-        Dim ser As New Series(ship.Name) With {
+        ' Keyed by the object's Id, as the chart refuses a second series of one name; the legend
+        ' shows the name.
+        Dim ser As New Series(ship.Id.ToString()) With {
+            .LegendText = ship.Name,
             .ChartType = SeriesChartType.Line,
             .ChartArea = "MainArea",
             .BorderWidth = 3,
@@ -366,12 +369,20 @@ Public Class Form1
                 For Each o In observations
                     ' RealTime uses the current culture's default date and time format. SimHours
                     ' is written with two decimals.
-                    sw.WriteLine($"{o.RealTime},{o.TimeSimHours:F2},{o.ObjectName},{o.Note}")
+                    sw.WriteLine($"{o.RealTime},{o.TimeSimHours:F2},{CsvField(o.ObjectName)},{CsvField(o.Note)}")
                 Next
             End Using
             MessageBox.Show("Export complete.")
         End If
     End Sub
+
+    ''' <summary>
+    ''' Quotes a field that holds a comma, a quote or a line break, doubling its quotes.
+    ''' </summary>
+    Private Shared Function CsvField(value As String) As String
+        If value.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return value
+        Return """" & value.Replace("""", """""") & """"
+    End Function
 
     <STAThread>
     Public Shared Sub Main()

@@ -25,7 +25,8 @@ Namespace System.Windows.Forms.DataVisualization.Charting
     End Enum
 
     ''' <summary>
-    ''' A list that tells its chart to redraw when an item is added or removed.
+    ''' A list that tells its chart to redraw when an item is added or removed. Like the real
+    ''' control's collections, it refuses a second series with a name already in use.
     ''' </summary>
     Public Class ChartList(Of T)
         Inherits Collection(Of T)
@@ -33,6 +34,10 @@ Namespace System.Windows.Forms.DataVisualization.Charting
         Friend Changed As Action
 
         Protected Overrides Sub InsertItem(index As Integer, item As T)
+            Dim added = TryCast(item, Series)
+            If added IsNot Nothing AndAlso Items.OfType(Of Series)().Any(Function(s) s.Name = added.Name) Then
+                Throw New ArgumentException($"A chart element with the name '{added.Name}' already exists in the 'SeriesCollection'.")
+            End If
             MyBase.InsertItem(index, item)
             Changed?.Invoke()
         End Sub
@@ -125,6 +130,7 @@ Namespace System.Windows.Forms.DataVisualization.Charting
         Public Property BorderWidth As Integer = 1
         Public Property Color As Color = Color.Black
         Public Property Legend As String
+        Public Property LegendText As String
         Public Property MarkerStyle As MarkerStyle
         Public Property MarkerSize As Integer = 5
         Public ReadOnly Property Points As New ChartList(Of DataPoint)
@@ -281,18 +287,19 @@ Namespace System.Windows.Forms.DataVisualization.Charting
             End Using
         End Sub
 
-        ' Each series' colour and name in one row, centred at the bottom.
+        ' Each series' colour and legend text (or name) in one row, centred at the bottom.
         Private Sub DrawLegend(g As Graphics)
             If Legends.Count = 0 Then Return
             Dim font = Legends(0).Font
-            Dim widths = Series.Select(Function(s) font.Height + g.MeasureString(s.Name, font).Width + 10).ToArray()
+            Dim texts = Series.Select(Function(s) If(s.LegendText, s.Name)).ToArray()
+            Dim widths = texts.Select(Function(t) font.Height + g.MeasureString(t, font).Width + 10).ToArray()
             Dim x = (Width - widths.Sum()) / 2, y = Height - LegendHeight() + 5
             Using text As New SolidBrush(ForeColor)
                 For i = 0 To Series.Count - 1
                     Using swatch As New SolidBrush(Series(i).Color)
                         g.FillRectangle(swatch, x, y + 2, font.Height - 4, font.Height - 4)
                     End Using
-                    g.DrawString(Series(i).Name, font, text, x + font.Height, y)
+                    g.DrawString(texts(i), font, text, x + font.Height, y)
                     x += widths(i)
                 Next
             End Using

@@ -142,6 +142,10 @@ Public Class Form1Tests
         Assert.Equal(SeriesChartType.Line, series.ChartType)
         Assert.Equal("Legend", series.Legend)
         Assert.Equal("", TextBox(False).Text)
+
+        AddObject("Iron Nail", "Paper")
+        Assert.Equal({"Iron Nail (Metal - Iron)", "Iron Nail (Paper)"}, Objects.Items.Cast(Of String)())
+        Assert.Equal({"Iron Nail", "Iron Nail"}, Chart.Series.Select(Function(s) s.LegendText))
     End Sub
 
     <Fact>
@@ -298,6 +302,10 @@ Public Class Form1Tests
         Assert.Equal("Time,SimHours,Object,Note", lines(0))
         Assert.EndsWith(",0.00,,Start of run", lines(1))
         Assert.Equal(2, lines.Length)
+
+        TextBox(True).Text = "Cloudy, ""grey""" & vbLf & "then clear"
+        Click("Add Observation")
+        Assert.EndsWith(",0.00,,""Cloudy, """"grey""""" & vbLf & "then clear""", String.Join(vbLf, Export(True)))
     End Sub
 
     <Fact>

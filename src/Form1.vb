@@ -278,7 +278,7 @@ Public Class Form1
         ' With the default 1000 ms interval, a value of 1 gives 1 h per tick, 4 gives 0.25 h, and
         ' 3600 gives 1/3600 h, which is real time. Unchecked, every tick is 1/3600 h regardless of
         ' the spinner.
-        Dim delta As Double = If(chkSimulate.Checked, (timerTick.Interval / 1000) / CDbl(nudSpeed.Value), (timerTick.Interval / 1000) / 3600)
+        Dim delta As Double = If(chkSimulate.Checked, (timerTick.Interval / 1000) / nudSpeed.Value, (timerTick.Interval / 1000) / 3600)
         simHoursElapsed += delta
         lblElapsed.Text = $"Simulated time: {simHoursElapsed:F1} h"
         For Each shp In objects

@@ -25,8 +25,7 @@ Namespace System.Windows.Forms.DataVisualization.Charting
     End Enum
 
     ''' <summary>
-    ''' A list that tells its chart to redraw when an item is added or removed. Like the real
-    ''' control's collections, it refuses a second series with a name already in use.
+    ''' A list that tells its chart to redraw when an item is added or removed.
     ''' </summary>
     Public Class ChartList(Of T)
         Inherits Collection(Of T)
@@ -34,10 +33,6 @@ Namespace System.Windows.Forms.DataVisualization.Charting
         Friend Changed As Action
 
         Protected Overrides Sub InsertItem(index As Integer, item As T)
-            Dim added = TryCast(item, Series)
-            If added IsNot Nothing AndAlso Items.OfType(Of Series)().Any(Function(s) s.Name = added.Name) Then
-                Throw New ArgumentException($"A chart element with the name '{added.Name}' already exists in the 'SeriesCollection'.")
-            End If
             MyBase.InsertItem(index, item)
             Changed?.Invoke()
         End Sub
@@ -45,6 +40,20 @@ Namespace System.Windows.Forms.DataVisualization.Charting
         Protected Overrides Sub RemoveItem(index As Integer)
             MyBase.RemoveItem(index)
             Changed?.Invoke()
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Like the real control's collection, it refuses a second series with a name already in use.
+    ''' </summary>
+    Public Class SeriesCollection
+        Inherits ChartList(Of Series)
+
+        Protected Overrides Sub InsertItem(index As Integer, item As Series)
+            If Items.Any(Function(s) s.Name = item.Name) Then
+                Throw New ArgumentException($"A chart element with the name '{item.Name}' already exists in the 'SeriesCollection'.")
+            End If
+            MyBase.InsertItem(index, item)
         End Sub
     End Class
 
@@ -151,7 +160,7 @@ Namespace System.Windows.Forms.DataVisualization.Charting
 
         Public ReadOnly Property ChartAreas As New ChartList(Of ChartArea)
         Public ReadOnly Property Legends As New ChartList(Of Legend)
-        Public ReadOnly Property Series As New ChartList(Of Series)
+        Public ReadOnly Property Series As New SeriesCollection
 
         ' Set by Measure from the first area, the legend and the points. Drawing and HitTest map
         ' values to pixels through them.
